@@ -135,8 +135,6 @@ Module AbKontroll
 
     End Class
 
-    Private Declare Sub CoUninitialize Lib "ole32.dll" ()
-
     ''' <summary>
     ''' ArcObjects COM components need a single-threaded apartment.
     ''' </summary>
@@ -283,7 +281,7 @@ Module AbKontroll
             For i = 0 To ABKFuncs.Conf.FeatureClassCount - 1
 
                 ' Võtame käsitlusele i-nda nähtusklassi
-                fc = ABKFuncs.Conf.FeatureClasses.Item(i)
+                fc = ABKFuncs.Conf.FeatureClasses(i)
 
                 If Not CmdLine.FCFilter Is Nothing Then
                     ' Töötleme ainult valitud klasse
@@ -492,7 +490,6 @@ Module AbKontroll
 
             Const WorkspaceFactoryProgID As String = "esriDataSourcesGDB.AccessWorkspaceFactory"
 
-            Dim FactoryType As Type = Type.GetTypeFromProgID(WorkspaceFactoryProgID)
             Dim Factory As IWorkspaceFactory = New AccessWorkspaceFactoryClass()
 
             Workspace = Factory.OpenFromFile(FileName, 0)
@@ -521,11 +518,9 @@ Module AbKontroll
 
         Const WorkspaceFactoryProgID As String = "esriDataSourcesGDB.FileGDBWorkspaceFactory"
 
-        Dim t = Type.GetTypeFromProgID(WorkspaceFactoryProgID)
-
         ' This is created outside the Try, so a failure here is not logged as a GDB error. It
         ' reaches Main's general handler instead, which exits with -2.
-        Dim Factory = CType(Activator.CreateInstance(t), IWorkspaceFactory)
+        Dim Factory = CType(CreateObject(WorkspaceFactoryProgID), IWorkspaceFactory)
 
         Try
 

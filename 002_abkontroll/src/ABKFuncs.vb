@@ -98,7 +98,7 @@ Public Module ABKFuncs
                     FilterSource = IO.Path.GetDirectoryName(Conf.SpatialFilter)
                     datasetName = IO.Path.GetFileName(Conf.SpatialFilter)
 
-                    pWorkspFact = CType(Activator.CreateInstance(Type.GetTypeFromProgID("esriDataSourcesFile.ShapefileWorkspaceFactory")), IWorkspaceFactory)
+                    pWorkspFact = CType(CreateObject("esriDataSourcesFile.ShapefileWorkspaceFactory"), IWorkspaceFactory)
                     FeatWS = TryCast(pWorkspFact.OpenFromFile(FilterSource, 0), IFeatureWorkspace)
                     pFC.FeatureClass = FeatWS.OpenFeatureClass(datasetName)
                 Else

@@ -624,21 +624,16 @@ Module TestSupport
 
                 p = pPtColl.Point(0)
                 If p.X = pGeom.X And p.Y = pGeom.Y And p.Z <> pGeom.Z Then
-                    ' The cursor is released before each return so that the COM cursor is not left
-                    ' open.
-                    Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
                     Return 1
                 End If
 
                 p = pPtColl.Point(pPtColl.PointCount - 1)
                 If p.X = pGeom.X And p.Y = pGeom.Y And p.Z <> pGeom.Z Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
                     Return 1
                 End If
             End If
             pFeature = pFeatureCursor.NextFeature
         Loop
-        Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
         Return 0
 
     End Function
@@ -677,12 +672,10 @@ Module TestSupport
             ' The feature being checked is excluded by OID. The first other feature found ends the
             ' search.
             If pFeature.OID <> F.OID Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
                 Return 1
             End If
             pFeature = pFeatureCursor.NextFeature
         Loop
-        Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
         Return 0
     End Function
 
