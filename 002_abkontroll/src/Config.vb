@@ -207,7 +207,7 @@ Public Class Config
                     End If
 
                     'Read definitions for fields
-                    Dim ClassParams As ArrayList = New ArrayList(GetINISectionParameters(ConfFile, Tmp, ObjParKeys))
+                    Dim ClassParams As ArrayList = New ArrayList(If(GetINISectionParameters(ConfFile, Tmp, ObjParKeys), New String() {}))
                     ' An empty section is reported and adds no feature class.
                     If ObjParKeys = 0 Then
                         If FromEditor = False Then
@@ -685,6 +685,7 @@ Public Class Config
             outCount = UBound(GetINISectionParameters) + 1
         Else
             GetINISectionParameters = Nothing
+            outCount = 0
         End If
     End Function
     Private Function GetConfParamString(ConfFile As String,
