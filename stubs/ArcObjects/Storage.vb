@@ -170,7 +170,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Using r = NetTopologySuite.IO.Esri.Shapefile.OpenRead(IO.Path.Combine(Path, If(IO.Path.HasExtension(Name), Name, Name & ".shp")))
                 Names = r.Fields.Select(Function(f) f.Name).ToArray()
                 Do While r.Read()
-                    Rows.Add({r.Geometry}.Concat(r.Fields.Select(Function(f) f.Value)).ToArray())
+                    Rows.Add({CObj(r.Geometry)}.Concat(r.Fields.Select(Function(f) f.Value)).ToArray())
                 Loop
             End Using
             Dim dt As New DataTable(Name)
