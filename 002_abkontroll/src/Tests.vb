@@ -139,7 +139,7 @@ Public Module Tests
                         ' came from.
                         partID_list.Add(i)
                         p = ptColl.Point(j)
-                        If j < m Then pts(j) = p.X & p.Y
+                        If j < m Then pts(j) = p.X & ";" & p.Y
                     Next j
                     ' Return an error if a part has duplicate vertexes (the last vertex is not counted).
                     If Not (pts.Distinct().Count() = m) And Not (pts.Distinct().Count() = m) Then Return 1
@@ -158,10 +158,10 @@ Public Module Tests
                 For j = 1 To m
                     p = newCol.Point(j)
                     ' Add first point(j=0) of feature to dictionary. If first point/part already exists, don't add it but compare.
-                    If Not PointDict.ContainsKey(p.X & p.Y) Then
-                        PointDict.Add(p.X & p.Y, partID_list(j))
+                    If Not PointDict.ContainsKey(p.X & ";" & p.Y) Then
+                        PointDict.Add(p.X & ";" & p.Y, partID_list(j))
                     ' Report a self intersect error: When comparing other points, return error on a second occurance of a point.
-                    ElseIf Not (PointDict(p.X & p.Y) = partID_list(j)) Then
+                    ElseIf Not (PointDict(p.X & ";" & p.Y) = partID_list(j)) Then
                         Return 1
                     End If
                 Next j
@@ -189,6 +189,8 @@ Public Module Tests
                 Return 0
             ' Test is done only in linear geometries.
             Else
+                ' Angles are not tested for point and multipoint features.
+                If F.Shape.GeometryType = esriGeometryType.esriGeometryPoint Or F.Shape.GeometryType = esriGeometryType.esriGeometryMultipoint Then Return -1
 				With CType(F.ShapeCopy, ISegmentCollection)
 					.HasNonLinearSegments(NonLinearSegments)
 					' Parts with curves make the feature pass before the parameters are checked,
@@ -214,9 +216,6 @@ Public Module Tests
                 Dim ErrorFound = False
 
                 Dim newPoint As IPoint
-
-                ' Angles are not tested for point and multipoint features.
-                If F.Shape.GeometryType = esriGeometryType.esriGeometryPoint Or F.Shape.GeometryType = esriGeometryType.esriGeometryMultipoint Then Return -1
 
                 geomColl = F.ShapeCopy
                 For i = 0 To geomColl.GeometryCount - 1
