@@ -84,10 +84,11 @@ Public MustInherit Class TestBase
     End Function
 
     ''' <summary>
-    ''' Reads a parameter file with one layer section, opens the workspace and checks the class as
+    ''' Reads a parameter file with one layer section into a new configuration, opens the workspace and checks the class as
     ''' Main does; returns the IDs of the erroneous objects.
     ''' </summary>
     Protected Function Check(ds As DataSet, Section As String, ParamArray Tests As String()) As List(Of String)
+        ABKFuncs.Conf = New Config
         ReadConf({"[parameetrid]", "id=OBJECTID", "id_tabel=OBJECTID", "[" & Section & "]"}.Concat(Tests).ToArray())
         Dim ws = OpenGdb(ds)
         Dim fc = ABKFuncs.Conf.FeatureClasses(0)
