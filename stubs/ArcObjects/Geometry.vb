@@ -6,7 +6,6 @@ Imports NTS = NetTopologySuite.Geometries
 Namespace ESRI.ArcGIS.Geometry
 
     Public Enum esriGeometryType
-        esriGeometryNull = 0
         esriGeometryPoint = 1
         esriGeometryMultipoint = 2
         esriGeometryPolyline = 3
@@ -14,8 +13,6 @@ Namespace ESRI.ArcGIS.Geometry
         esriGeometryEnvelope = 5
         esriGeometryPath = 6
         esriGeometryRing = 11
-        esriGeometryLine = 13
-        esriGeometryCircularArc = 14
         esriGeometryBag = 17
     End Enum
 

@@ -4,7 +4,6 @@
 Namespace ESRI.ArcGIS
 
     Public Enum ProductCode
-        Engine = 0
         Desktop = 1
     End Enum
 
