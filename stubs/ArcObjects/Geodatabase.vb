@@ -245,7 +245,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Class FieldClass
         Implements IField, IFieldEdit
-        Friend FName As String, FType As esriFieldType, FLength As Integer, FDomain As IDomain, FGeometryDef As IGeometryDef
+        Friend FName As String, FType As esriFieldType, FDomain As IDomain, FGeometryDef As IGeometryDef
 
         Public ReadOnly Property Name As String Implements IField.Name
             Get
@@ -279,7 +279,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public WriteOnly Property Length_2 As Integer Implements IFieldEdit.Length_2
             Set(value As Integer)
-                FLength = value
             End Set
         End Property
 

@@ -38,7 +38,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Public Function IsWorkspace(FileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
-            If WSType = esriWorkspaceType.esriFileSystemWorkspace Then Return IO.Directory.Exists(FileName)
             Return IO.File.Exists(FileName)
         End Function
     End Class
