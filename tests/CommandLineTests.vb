@@ -26,7 +26,7 @@ Public Class CommandLineTests
         Assert.DoesNotContain(Licence, r.Out)
 
         r = Run(Dir, "-x")
-        Assert.Equal(0, r.Code)
+        Assert.Equal(255, r.Code)
         Assert.Contains("Vigane parameeter: -x", r.Out)
         Assert.Contains(Usage, r.Out)
 

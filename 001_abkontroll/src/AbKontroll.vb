@@ -78,13 +78,13 @@ Module AbKontroll
                                 End Try
                             Case Else
                                 ' In silent mode an unknown option is ignored and parsing goes on.
-                                ' Otherwise it prints usage and exits with 0. Because -v is
-                                ' handled in argument order, it only silences options that come
-                                ' after it.
+                                ' Otherwise it prints usage and exits with -1, as a missing value
+                                ' does. Because -v is handled in argument order, it only silences
+                                ' options that come after it.
                                 If Not ABKFuncs.Silent Then
                                     System.Console.Write("Vigane parameeter: {0}" & vbCrLf & vbCrLf, CmdLine(i))
                                     PrintUsage()
-                                    ReturnExitCode(0)
+                                    ReturnExitCode(-1)
                                 End If
                         End Select
                     ElseIf i > 0 Then
@@ -262,7 +262,7 @@ Module AbKontroll
 
             ' Kontrolli suvalise lisaväärtuse alusel
 
-            If Not CmdLine.AttrFilter Is Nothing Then
+            If Not CmdLine.AttrFilter Is Nothing AndAlso ABKFuncs.gen_fields IsNot Nothing Then
                 ' Removing keys from the dictionary being enumerated would throw, so the loop
                 ' walks a copy and removes from ABKFuncs.gen_fields itself. Keys are lowercased
                 ' before the lookup because the filter values were lowercased in Parse.
@@ -292,7 +292,7 @@ Module AbKontroll
 
                 ' Kontrolli suvalise lisaväärtuse alusel
 
-                If Not CmdLine.AttrFilter Is Nothing Then
+                If Not CmdLine.AttrFilter Is Nothing AndAlso fc.Fields IsNot Nothing Then
                     ' Same copy-then-remove pattern for this class's own fields. It changes
                     ' fc.Fields in the shared configuration, not a local list.
                     flds = New Dictionary(Of String, Field)(fc.Fields)
@@ -317,7 +317,7 @@ Module AbKontroll
                     ' are read.
                     Dim Errors As List(Of TestError) = ABKFuncs.ProcessFeatureClass(WS, fc, Nothing, AddressOf ProgressCbk)
 
-                    ABKFuncs.Rep.Message("{0} kontrollimine lõpetatud ({1} viga).", fc.FeatureClassTrueName, Errors.Count.ToString())
+                    ABKFuncs.Rep.Message("{0} kontrollimine lõpetatud ({1} viga).", fc.FeatureClassTrueName, If(Errors Is Nothing, 0, Errors.Count).ToString())
                     ABKFuncs.Rep.Flush()
 
                     If Not ABKFuncs.Silent Then
