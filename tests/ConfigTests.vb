@@ -13,9 +13,9 @@ Public Class ConfigTests
         ReadConf("; kommentaar", "[geoandmebaas]", "fail = /x/andmed.gdb",
                  "[parameetrid]", "id=OBJECTID", "id_tabel=TID", "muutja=MUUTJA", "ruumifilter_andmekiht=piir",
                  "ruumifilter_tarkfilter=KOOD = 1", "raport_kataloog=" & Dir, "raport_fail=r.txt", "raport_kuupaev=on",
-                 "raport_gdb=1", "raport_csv=true", "koik_ruumivead=TRUE", "MAKRO=m (1,2) q ('a''b')",
+                 "raport_gdb=1", "raport_csv=true", "koik_ruumivead=TRUE", "MAKRO=m (1,2) q ('a''b') r ('k=v')",
                  "[hooned (TYYP = 1)]", "NIMI=VAARTUS_POLE_NULL VAARTUS_ON({a,[1,2),'x''y'})", "KOOD=VAARTUS_ON(!q!)",
-                 "NIMI=VAARTUS_ON({!m!,3}, [2,5)) VAARTUS_ON({a,[1,2),'X''y'})",
+                 "NIMI=VAARTUS_ON({!m!,3}, [2,5)) VAARTUS_ON({a,[1,2),'X''y'})", "VALEM=VAARTUS_ON_REGULAARAVALDIS('x=y') VAARTUS_ON(!r!)",
                  "[GLOBAALKONTROLLID]", "GEOMEETRIA=GEOMEETRIA_POLE_NULL")
         Dim c = ABKFuncs.Conf
         Assert.Equal({"/x/andmed.gdb", "OBJECTID", "TID", "MUUTJA", "piir", "KOOD = 1", Dir, "r.txt"},
@@ -28,6 +28,8 @@ Public Class ConfigTests
         ' The second NIMI line adds its new test; the one with the same parameters is dropped.
         Assert.Equal({"VAARTUS_POLE_NULL()", "VAARTUS_ON(a|[1,2)|x'y)", "VAARTUS_ON(1|2|3;[2,5))"}, Describe(fc.Fields("NIMI")))
         Assert.Equal({"VAARTUS_ON(a'b)"}, Describe(fc.Fields("KOOD")))
+        ' An '=' in a test or a macro belongs to it.
+        Assert.Equal({"VAARTUS_ON_REGULAARAVALDIS(x=y)", "VAARTUS_ON(k=v)"}, Describe(fc.Fields("VALEM")))
         Assert.Equal({"GEOMEETRIA"}, ABKFuncs.gen_fields.Keys)
         Assert.Equal({"GEOMEETRIA_POLE_NULL()"}, Describe(ABKFuncs.gen_fields("GEOMEETRIA")))
     End Sub

@@ -134,7 +134,7 @@ Public Class Config
             ' references through this collection. Each MAKRO entry replaces the whole collection,
             ' so only the last MAKRO line in the section is in effect.
             For Each ObjK In CONames
-                MacroArr = Split(ObjK, "=")
+                MacroArr = Split(ObjK, "=", 2)
                 If MacroArr(0).ToUpper = "MAKRO" Then
                     'lisame makro
                     Macros = SplitMacro(MacroArr(1))
@@ -218,7 +218,7 @@ Public Class Config
                     Else
                         For Each ParamString As String In ClassParams
                             '""Parameter Name = String With multiple tests"" 
-                            p = Split(ParamString, "=")
+                            p = Split(ParamString, "=", 2)
                             NewTests = SplitTests(p(1))
                             Dim LastNewtestValue As Integer = UBound(NewTests)
 
