@@ -42,6 +42,8 @@ Public Module ABKFuncs
     Public uniquepairs As New Dictionary(Of String, Dictionary(Of Object, Object))
     ''' <summary> Salvestab valikud, mida kasutatakse liiga lähedal olevate objektide kontrollis. </summary>
     Public pSelSet As New Dictionary(Of String, ISelectionSet)
+    ''' <summary> Parameters that named "geomeetria", so that each class sets its own geometry field in them. </summary>
+    Private GeomParams As New HashSet(Of Object)
 
     ''' <summary>
     ''' Selles massiivis hoiame geoandmebaasis olevate nähtusklasside nimesid.
@@ -250,7 +252,7 @@ Public Module ABKFuncs
                 ' A remote match must end in the requested name with a '.' right before it, as in
                 ' "owner.roads" for "roads". Then the full stored name is returned.
                 If name.EndsWith(lname) Then
-                    pos = name.IndexOf(lname)
+                    pos = name.LastIndexOf(lname)
                     If name(pos - 1) = "."c Then
                         Return name
                     End If
@@ -383,7 +385,7 @@ Public Module ABKFuncs
                 Next
             End If
 
-            ' A missing ID field is only reported. Processing goes on with index -1.
+            ' A missing ID field is a critical error ("E"), which stops the run.
             If TP.IDFieldIndex = -1 And Not IsTable Then
                 Rep.Viga("Nähtusklassil '" & TP.FeatureClassTrueName & "' puudub ID väli '" & Conf.IDFieldName & "'", "E")
             ElseIf IsTable And TP.IDFieldIndex = -1 Then
@@ -869,21 +871,22 @@ done:
             End If
             ' Need to modify tests (e.g. get geometry field names)
             AvailableTests = CType(FD.Tests, Test())
-            ' Tests are changed in place. The "geomeetria" rewrite below is permanent for every
-            ' field that shares the test object.
+            ' Tests are changed in place. A parameter rewritten from "geomeetria" below is kept
+            ' in GeomParams, so a later class sharing the test object sets its own field name.
             For i As Integer = 0 To FD.TestCount - 1
                 ThisTest = AvailableTests(i)
                 If ThisTest.Name.ToUpper = "SOLTUV_VAARTUS_ON" OrElse ThisTest.Name.ToUpper = "SOLTUV_VAARTUS_POLE" Then
                     For j As Integer = 0 To ThisTest.Params.Count - 1
-                        ' Even parameter positions name the field to look at, odd ones hold
+                        ' Odd parameter positions name the field to look at, even ones hold
                         ' values. "geomeetria" there becomes the real area or length column name,
                         ' or an SQL expression.
-                        If j Mod 2 = 0 AndAlso ThisTest.Params(j)(0).tolower = "geomeetria" Then
+                        If j Mod 2 = 1 AndAlso (ThisTest.Params(j)(0).tolower = "geomeetria" OrElse GeomParams.Contains(ThisTest.Params(j))) Then
                             GeomField = FindGeomFieldName(TP.c)
                             If GeomField Is Nothing Then
                                 Rep.Viga("Viga geomeetria välja tuvastamisel. Nähtusklass " & TP.FeatureClassTrueName, "W")
                             Else
                                 ThisTest.Params(j)(0) = GeomField
+                                GeomParams.Add(ThisTest.Params(j))
                             End If
                         End If
                     Next
@@ -897,6 +900,8 @@ done:
             For Each GFieldKV As KeyValuePair(Of String, Field) In gen_fields
                 ' Collect non-specified field definitions.
                 If Not CollectedAttributes.ContainsKey(GFieldKV.Key) Then
+                    ' The general field is shared by all classes, so its index is found anew.
+                    GFieldKV.Value.FieldIndex = -1
                     CollectedAttributes.Add(GFieldKV.Key, GFieldKV.Value)
                 End If
             Next
