@@ -5,14 +5,14 @@ Public Class AttributeCheckTests
     Private Const Sq As String = "POLYGON((0 0,0 10,10 10,10 0,0 0))"
 
     <Fact>
-    Public Sub DomainCheckUsesCodedAndExclusiveRangeDomains()
+    Public Sub DomainCheckUsesCodedAndInclusiveRangeDomains()
         Dim ds As New DataSet
-        Dim t = Table(ds, "dom", {"C:Int32", "R:Double", "N:Int32"}, {2, 50.0, 7}, {5, 0.0, Nothing}, {Nothing, 100.0, 1}, {3, 99.5, 2})
+        Dim t = Table(ds, "dom", {"C:Int32", "R:Double", "N:Int32"}, {2, 50.0, 7}, {5, 0.0, Nothing}, {Nothing, 100.0, 1}, {3, 100.5, 2})
         t.Columns("C").ExtendedProperties("Domain") = "coded:1,2,3"
         t.Columns("R").ExtendedProperties("Domain") = "range:0,100"
         Assert.Equal({"2", "3"}, Check(ds, "dom", "C=VAARTUS_ON_DOMEENIS"))
-        ' ValueDomainOK: > MinValue And < MaxValue, so both ends of the range fail.
-        Assert.Equal({"2", "3"}, Check(ds, "dom", "R=VAARTUS_ON_DOMEENIS"))
+        ' Both ends of the range belong to it.
+        Assert.Equal({"4"}, Check(ds, "dom", "R=VAARTUS_ON_DOMEENIS"))
         Assert.Empty(Check(ds, "dom", "N=VAARTUS_ON_DOMEENIS"))
     End Sub
 
@@ -22,11 +22,11 @@ Public Class AttributeCheckTests
         Dim t = Table(ds, "sub", {"ST:Int32", "V:Int32"}, {1, 10}, {1, 2}, {2, 2}, {2, 10}, {3, 1})
         t.Columns("V").ExtendedProperties("Domain") = "coded:1,2,3"
         t.ExtendedProperties("SubtypeField") = "ST"
-        t.ExtendedProperties("Subtypes") = "1,2"
+        t.ExtendedProperties("Subtypes") = "1,0,2"
         t.ExtendedProperties("Domain:1:V") = "coded:10,20"
         ' Subtype 1 has its own domain; the others fall back to the column's domain.
         Assert.Equal({"2", "4"}, Check(ds, "sub", "V=VAARTUS_ON_DOMEENIS"))
-        ' The subtype field itself must hold one of the subtype codes.
+        ' The subtype field itself must hold one of the subtype codes; 0 is one of them too.
         Assert.Equal({"5"}, Check(ds, "sub", "ST=VAARTUS_ON_DOMEENIS"))
     End Sub
 
@@ -41,8 +41,11 @@ Public Class AttributeCheckTests
         Assert.Equal({"1", "2"}, Check(ds, "val", "N=VAARTUS_POLE({5,[10,20)})"))
         Assert.Equal({"1", "2", "3"}, Check(ds, "val", "N=VAARTUS_ON(NULL)"))
         Assert.Equal({"4"}, Check(ds, "val", "N=VAARTUS_POLE(NULL)"))
-        ' A NULL token decides at once, so the 5 after it is never tried.
-        Assert.Equal({"1", "2", "3"}, Check(ds, "val", "N=VAARTUS_ON({NULL,5})"))
+        ' A NULL token matches only null, and the tokens after it are still tried.
+        Assert.Equal({"2", "3"}, Check(ds, "val", "N=VAARTUS_ON({NULL,5})"))
+        For Each Forbidden In {"{NULL,5}", "{5,NULL}"}
+            Assert.Equal({"1", "4"}, Check(ds, "val", "N=VAARTUS_POLE(" & Forbidden & ")"))
+        Next
         Assert.Equal({"2", "3"}, Check(ds, "val", "D=VAARTUS_ON([2020-01-01,2021-01-01))"))
         Assert.Equal({"2"}, Check(ds, "val", "D=VAARTUS_POLE(2019-01-01)"))
         ' String tokens are regular expressions anchored at both ends.
@@ -76,6 +79,10 @@ Public Class AttributeCheckTests
         Assert.Equal({"2", "3"}, Check(ds, "dep", "A=SOLTUV_VAARTUS_POLE({1,4}, B, {2,5}, C, x)"))
         ' Two such checks on one field keep their own parameters.
         Assert.Equal({"2", "4", "6"}, Check(ds, "dep", "A=SOLTUV_VAARTUS_ON(1, B, {2,3}) SOLTUV_VAARTUS_ON(4, C, x)"))
+        ' NULL among the values or the triggers matches null, and the rest are still tried.
+        Assert.Equal({"1"}, Check(ds, "dep", "A=SOLTUV_VAARTUS_ON(1, B, {NULL,5})"))
+        Assert.Equal({"3", "5"}, Check(ds, "dep", "A=SOLTUV_VAARTUS_ON({4,NULL}, B, 2)"))
+        Assert.Equal({"3", "5"}, Check(ds, "dep", "A=SOLTUV_VAARTUS_POLE({4,NULL}, B, 5)"))
     End Sub
 
     <Fact>
@@ -86,11 +93,14 @@ Public Class AttributeCheckTests
         Next
         Table(ds, "t3g_a", {"G:Int32"}, {910001}, {910002}, {910001}, {-1}, {Nothing})
         Table(ds, "t3g_b", {"G:Int32"}, {910003}, {-1}, {-1}, {910002}, {Nothing})
+        Table(ds, "t3u_c", {"U:Int32", "V:Int32", "D:Double"}, {1, 2, 910004.4}, {2, 3, 910004.2})
         Assert.Equal({"3", "4", "5", "6"}, Check(ds, "t3u_a", "U=VAARTUS_ON_UNIKAALNE"))
         Assert.Equal({"3", "5"}, Check(ds, "t3u_b", "U=VAARTUS_ON_UNIKAALNE_NULLID_LUBATUD"))
         Assert.Equal({"3", "4", "5"}, Check(ds, "t3g_a", "G=VAARTUS_ON_GLOBAALUNIKAALNE"))
         ' Global values are shared by both checks across tables; -1 passes here.
         Assert.Equal({"4", "5"}, Check(ds, "t3g_b", "G=VAARTUS_ON_GLOBAALUNIKAALNE_MIN_1_OK"))
+        ' Each field keeps its own values, and doubles are not rounded.
+        Assert.Empty(Check(ds, "t3u_c", "U=VAARTUS_ON_UNIKAALNE", "V=VAARTUS_ON_UNIKAALNE", "D=VAARTUS_ON_GLOBAALUNIKAALNE"))
     End Sub
 
     <Fact>

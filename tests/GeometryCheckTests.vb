@@ -53,6 +53,9 @@ Public Class GeometryCheckTests
         Assert.Equal({5.0, 0.0}, {e(1).ErrorLocations(0).X, e(1).ErrorLocations(0).Y})
         ' koik_ruumivead: every bad joint of the skewed polygon is located.
         Assert.Equal(4, Run(ds, "koik_ruumivead=1", "alad", "GEOMEETRIA=NURGAD_ON({[89,91]})")(0).ErrorLocations.Count)
+        ' A bad joint is located at the vertex its segments share.
+        Dim p = Run(ds, "", "alad", "GEOMEETRIA=NURGAD_ON(45)")(0).ErrorLocations(0)
+        Assert.Equal({0.0, 10.0}, {p.X, p.Y})
         ' An open line's ends are not a joint.
         Assert.Empty(Ids(Shapes("jooned", "Polyline", "LINESTRING(0 0,10 0,10 10,0 10)"), "jooned", "NURGAD_ON({[89,91]})"))
     End Sub
@@ -99,6 +102,20 @@ Public Class GeometryCheckTests
         ' Only features with TYYP=1 count as the others.
         Assert.Equal({"4"}, Ids(ds, "jooned", "LIIGA_LAHEDAL(0.5, 'TYYP:1')"))
         Assert.Equal({"1", "2"}, Ids(Shapes("punktid", "Point", "POINT(0 0)", "POINT(0.3 0)", "POINT(10 10)"), "punktid", "LIIGA_LAHEDAL(0.5)"))
+        ' 2 has both ends near others; 4 starts near 1 and ends on 3. The first near end is an
+        ' error even when the other end touches; koik_ruumivead locates both ends.
+        Dim ds2 As New DataSet
+        Layer(ds2, "teed", "Polyline", {"TYYP:Int32"}, {"LINESTRING(0 0,10 0)", 1}, {"LINESTRING(5 0.3,5 9.7)", 1}, {"LINESTRING(0 10,10 10)", 1}, {"LINESTRING(8 0.3,8 10)", 1})
+        Assert.Equal({"2:1", "4:1"}, Run(ds2, "", "teed", "GEOMEETRIA=LIIGA_LAHEDAL(0.5, 'TYYP:1')").Select(Function(e) e.ID & ":" & e.ErrorLocations.Count))
+        Assert.Equal({"2:2", "4:1"}, Run(ds2, "koik_ruumivead=1", "teed", "GEOMEETRIA=LIIGA_LAHEDAL(0.5)").Select(Function(e) e.ID & ":" & e.ErrorLocations.Count))
+    End Sub
+
+    <Fact>
+    Public Sub NullStoredSizeFailsNotNullCheck()
+        Dim ds As New DataSet
+        Layer(ds, "alad", "Polygon", {"PIND:Double"}, {"POLYGON((0 0,0 1,1 1,0 0))", Nothing})
+        Dim fc = OpenGdb(ds).OpenFeatureClass("alad")
+        Assert.Equal(1, GeomValueNotNull(fc.Search(Nothing, False).NextFeature(), New ArrayList, fc.FindField("PIND")))
     End Sub
 
     <Fact>

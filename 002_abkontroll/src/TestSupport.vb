@@ -533,21 +533,18 @@ Module TestSupport
             For i = 0 To UBound(ParamList)
                 SingleParam = ParamList(i)
 
-                ' The first NULL parameter decides at once, so in "{NULL,5}" a non-null value
-                ' returns 1 without trying 5.
+                ' A NULL parameter matches only a null value, and any other parameter only a
+                ' non-null one, so in "{NULL,5}" both null and 5 match.
                 If String.Compare(SingleParam, "NULL", True) = 0 Then
                     ' tuleb kontrollida kas null
                     If IsDBNull(F.Value(FieldIndex)) Then
                         Return 0
                     End If
-                    Return 1
+                    Continue For
 
                 Else
-                    ' A null value against any non-NULL parameter ends the loop with 1, so a later
-                    ' NULL in the list is never reached.
                     If IsDBNull(F.Value(FieldIndex)) Then
-                        CompareValues = 1
-                        Exit For
+                        Continue For
                     End If
 
                     Select Case F.Fields.Field(FieldIndex).Type
@@ -685,10 +682,10 @@ Module TestSupport
     Public Function PointFromAngle(Line1 As ESRI.ArcGIS.Geometry.ILine, Line2 As ESRI.ArcGIS.Geometry.ILine) As ESRI.ArcGIS.Geometry.IPoint
         Dim result As ESRI.ArcGIS.Geometry.IPoint = New ESRI.ArcGIS.Geometry.PointClass
 
-        If (Line1.FromPoint.X = Line2.FromPoint.X AndAlso Line1.FromPoint.Y = Line2.FromPoint.Y) Or (Line1.FromPoint.X = Line2.FromPoint.X AndAlso Line1.ToPoint.Y = Line2.ToPoint.Y) Then
+        If (Line1.FromPoint.X = Line2.FromPoint.X AndAlso Line1.FromPoint.Y = Line2.FromPoint.Y) Or (Line1.FromPoint.X = Line2.ToPoint.X AndAlso Line1.FromPoint.Y = Line2.ToPoint.Y) Then
             result.PutCoords(Line1.FromPoint.X, Line1.FromPoint.Y)
             result.Z = Line1.FromPoint.Z
-        ElseIf (Line1.ToPoint.X = Line2.FromPoint.X AndAlso Line1.ToPoint.Y = Line2.FromPoint.Y) Or (Line1.ToPoint.X = Line2.FromPoint.X AndAlso Line1.ToPoint.Y = Line2.ToPoint.Y) Then
+        ElseIf (Line1.ToPoint.X = Line2.FromPoint.X AndAlso Line1.ToPoint.Y = Line2.FromPoint.Y) Or (Line1.ToPoint.X = Line2.ToPoint.X AndAlso Line1.ToPoint.Y = Line2.ToPoint.Y) Then
             result.PutCoords(Line1.ToPoint.X, Line1.ToPoint.Y)
             result.Z = Line1.ToPoint.Z
         Else

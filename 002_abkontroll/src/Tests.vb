@@ -12,18 +12,18 @@ Public Module Tests
     ''' <summary>
     ''' This dictionary is shared by both global uniqueness checks and lives as long as the module.
     ''' </summary>
-    Private GlobalFieldUsed As New Dictionary(Of Long, Boolean)
+    Private GlobalFieldUsed As New Dictionary(Of String, Boolean)
     ''' <summary>
-    ''' Holds the values ValueUnique has seen for the current table; it is reset when the table name
-    ''' changes.
+    ''' Holds the values ValueUnique has seen in each field of the current table; it is reset when the
+    ''' table name changes.
     ''' </summary>
     Dim field_used As New Dictionary(Of Object, Boolean)
 
     Public Function GeomValueNotNull(F As IFeature, Params As ArrayList, FieldIndex As Integer) As Integer
         Try
             If FieldIndex = -1 Then Return -1
-            ' A stored value equal to 0 counts as a failure; any other value passes.
-            If F.Value(FieldIndex) = 0 Then
+            ' A null or 0 stored value counts as a failure; any other value passes.
+            If IsDBNull(F.Value(FieldIndex)) OrElse F.Value(FieldIndex) = 0 Then
                 Return 1
             Else
                 Return 0
@@ -570,7 +570,7 @@ Public Module Tests
                             ' Add the Point to the ErrorLocations List for highlighting in the TOC.
                             ErrorLocations.Add(p)
                             errorFound = True
-                            If ABKFuncs.Conf.FindAllSpatialErrors = False Then GoTo Vait
+                            If ABKFuncs.Conf.FindAllSpatialErrors Then GoTo Vait
                             Return 1
 
                         End If
@@ -582,7 +582,7 @@ Public Module Tests
                             ' Add the Point to the ErrorLocations List for highlighting in the TOC.
                             ErrorLocations.Add(p)
                             errorFound = True
-                            If ABKFuncs.Conf.FindAllSpatialErrors Then
+                            If Not ABKFuncs.Conf.FindAllSpatialErrors Then
                                 Return 1
                             End If
                         End If
@@ -599,13 +599,13 @@ Vait:
 
                     If fcind = "" Then
                         If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, Nothing) = 1 Then
-                            ' End node touches another feature, test passed. Quit test.
-                            Return 0
+                            ' End node touches another feature, so only a start node error counts. Quit test.
+                            GoTo Vait2
 
                         End If
                     Else
                         If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
-                            Return 0
+                            GoTo Vait2
 
                         End If
                     End If
@@ -736,13 +736,13 @@ Vait2:
                     ' of the table's subtype codes, and no domain is consulted.
                     If CType(tbl, ISubtypes).SubtypeFieldIndex = FieldIndex Then
                         enumsubtypes = CType(tbl, ISubtypes).Subtypes
-                        enumsubtypes.Next(typ)
-                        While typ <> 0
+                        fuy = enumsubtypes.Next(typ)
+                        While fuy IsNot Nothing
                             If typ = F.Value(FieldIndex) Then
                                 ' Values ok.
                                 Return 0
                             End If
-                            enumsubtypes.Next(typ)
+                            fuy = enumsubtypes.Next(typ)
                         End While
                         Return 1 'Subtype value not found in the list of valid subtypes.
                     End If
@@ -777,7 +777,7 @@ Vait2:
                         Return 1
                     Case esriDomainType.esriDTRange
                         With CType(dom, IRangeDomain)
-                            If CBool(F.Value(FieldIndex) > .MinValue And F.Value(FieldIndex) < .MaxValue) Then
+                            If CBool(F.Value(FieldIndex) >= .MinValue And F.Value(FieldIndex) <= .MaxValue) Then
                                 Return 0
                             Else
                                 Return 1
@@ -825,18 +825,18 @@ Vait2:
             For i = 0 To UBound(arr_Params)
                 Dim comparison As Integer
                 tmp = arr_Params(i)
-                ' A NULL token, in any letter case, decides at once: a null value fails and any
-                ' other value passes. Tokens after it are never checked.
+                ' A NULL token, in any letter case, forbids only a null value, and any other token
+                ' only a non-null one; the next token is checked after it.
                 If String.Compare(tmp, "NULL", True) = 0 Then
                     If IsDBNull(F.Value(FieldIndex)) Then
                         Return 1
                     Else
-                        Return 0
+                        Continue For
                     End If
                 End If
                 ' A null value passes every token other than NULL.
                 If IsDBNull(F.Value(FieldIndex))
-                    Return 0
+                    Continue For
                 End If
                 Select Case FieldType
                     Case esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSmallInteger, _
@@ -945,12 +945,13 @@ Vait2:
             For i As Integer = 0 To UBound(arr_Params)
                 tmp = arr_Params(i)
 
-                ' This mirrors ValueNot: a NULL token passes only a null value and ends the check.
+                ' This mirrors ValueNot: a NULL token passes only a null value, and a non-null
+                ' value goes on to the next token.
                 If String.Compare(tmp, "NULL", True) = 0 Then
                     If IsDBNull(F.Value(FieldIndex)) Then
                         Return 0
                     Else
-                        Return 1
+                        Continue For
                     End If
                 End If
                 If IsDBNull(F.Value(FieldIndex)) Then
@@ -1154,10 +1155,10 @@ Vait2:
                         Compare_Value = 1
                     End If
                 Else
-                    ' A null field with a non-NULL trigger passes at once, without looking at the
-                    ' remaining triggers.
+                    ' A null field doesn't match a non-NULL trigger; the remaining triggers are
+                    ' still looked at.
                     If IsDBNull(F.Value(FieldIndex))
-                        Return 0
+                        Continue For
                     Else
                         Select Case FieldType
                             Case esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSmallInteger, _
@@ -1385,7 +1386,7 @@ Vait2:
                     End If
                 Else
                     If IsDBNull(F.Value(FieldIndex))
-                        Return 0
+                        Continue For
                     Else
                         Select Case FieldType
                             Case esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeSmallInteger, _
@@ -1473,11 +1474,11 @@ Vait2:
                 If value = -1 Then Return 1           ' Not null but still apparently missing. Not allowed.
             Catch
             End Try
-            ' The first occurrence of a value passes and is recorded; every later one fails.
-            If field_used.ContainsKey(value) Then
+            ' The first occurrence of a value in a field passes and is recorded; every later one fails.
+            If field_used.ContainsKey((FieldIndex, value)) Then
                 Return 1
             Else
-                field_used.Add(value, True)
+                field_used.Add((FieldIndex, value), True)
             End If
             Return 0
         Catch abex As ABException

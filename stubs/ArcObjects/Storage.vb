@@ -289,7 +289,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Codes = List.Split(","c).Select(Function(c) CInt(c.Trim())).ToArray()
         End Sub
 
-        ''' <summary>Gives the next code and its name; the code is 0 at the end.</summary>
+        ''' <summary>Gives the next code and its name; at the end, code 0 and name Nothing.</summary>
         Public Function [Next](ByRef SubtypeCode As Integer) As String Implements IEnumSubtype.Next
             If Pos >= Codes.Length Then
                 SubtypeCode = 0
