@@ -120,14 +120,14 @@ Public Class WorkspaceTests
     Public Sub GeneralChecksFindTheirFieldsAnewInEachClass()
         Dim ds As New DataSet
         Layer(ds, "alad", "Polygon", {"K:Int32", "X:Int32"}, {Sq, 1, 1}, {"POLYGON((0 0,0 1,1 1,1 0,0 0))", 1, 2})
-        Layer(ds, "jooned", "Polyline", {"K:Int32", "Y:Int32"}, {"LINESTRING(0 0,10 0)", 1, Nothing}, {"LINESTRING(0 0,1 0)", 1, Nothing})
+        Layer(ds, "jooned", "Polyline", {"K:Int32", "Y:Int32"}, {"LINESTRING(0 0,10 0)", 1, Nothing}, {"LINESTRING(5 0.3,6 0.3)", 1, Nothing})
         ReadConf("[parameetrid]", "id=OBJECTID", "[GLOBAALKONTROLLID]", "K=SOLTUV_VAARTUS_ON(1, geomeetria, [5,))", "X=VAARTUS_POLE_NULL",
-                 "[alad]", "K=VAARTUS_POLE_NULL", "[jooned]", "K=VAARTUS_POLE_NULL")
+                 "GEOMEETRIA=LIIGA_LAHEDAL(0.5)", "[alad]", "K=VAARTUS_POLE_NULL", "[jooned]", "K=VAARTUS_POLE_NULL")
         Dim ws = OpenGdb(ds)
-        ' "geomeetria" is the area of the polygons, then the length of the lines; X is not in the lines.
-        For Each n In {"alad", "jooned"}
-            Assert.Equal({"2:K"}, ABKFuncs.ProcessFeatureClass(ws, ConfClass(n)).Select(Function(e) e.ID & ":" & e.FieldName))
-        Next
+        ' "geomeetria" is the area of the polygons, then the length of the lines; X is not in the
+        ' lines; LIIGA_LAHEDAL, unusable on polygons, still checks the lines.
+        Assert.Equal({"2:K"}, ABKFuncs.ProcessFeatureClass(ws, ConfClass("alad")).Select(Function(e) e.ID & ":" & e.FieldName))
+        Assert.Equal({"2:K", "2:GEOMEETRIA"}, ABKFuncs.ProcessFeatureClass(ws, ConfClass("jooned")).Select(Function(e) e.ID & ":" & e.FieldName))
     End Sub
 
     <Fact>

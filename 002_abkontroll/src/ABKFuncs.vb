@@ -900,8 +900,12 @@ done:
             For Each GFieldKV As KeyValuePair(Of String, Field) In gen_fields
                 ' Collect non-specified field definitions.
                 If Not CollectedAttributes.ContainsKey(GFieldKV.Key) Then
-                    ' The general field is shared by all classes, so its index is found anew.
+                    ' The general field is shared by all classes, so its index is found anew, and
+                    ' a test that an earlier class could not use runs again, as AddTest sets it.
                     GFieldKV.Value.FieldIndex = -1
+                    For i As Integer = 0 To GFieldKV.Value.TestCount - 1
+                        CType(GFieldKV.Value.Tests, Test())(i).OK = True
+                    Next
                     CollectedAttributes.Add(GFieldKV.Key, GFieldKV.Value)
                 End If
             Next
