@@ -107,11 +107,11 @@ Public Class WorkspaceTests
 
     <Fact>
     Public Sub SectionFilterLimitsRowsAndKeepsGlobalChecksOut()
-        ReadConf("[parameetrid]", "id=OBJECTID", "[GLOBAALKONTROLLID]", "NIMI=VAARTUS_POLE_NULL", "TYYP=VAARTUS_POLE(1)",
+        ReadConf("[parameetrid]", "id=OBJECTID", "[GLOBAALKONTROLLID]", "nimi=VAARTUS_POLE_NULL", "TYYP=VAARTUS_POLE(1)",
                  "[hooned]", "NIMI=VAARTUS_ON({a,b})", "[hooned (TYYP = 1)]", "NIMI=VAARTUS_ON({a,b})")
         Dim ws = OpenGdb(Hooned())
         Dim c = ABKFuncs.Conf.FeatureClasses
-        ' Without a filter both global checks join: NIMI's to the class's own field, TYYP's alone.
+        ' Without a filter both global checks join: nimi's to the class's own NIMI, TYYP's alone.
         Assert.Equal({"1:TYYP", "2:NIMI", "3:NIMI", "3:TYYP", "4:NIMI", "4:TYYP"}, ABKFuncs.ProcessFeatureClass(ws, c(0)).Select(Function(e) e.ID & ":" & e.FieldName))
         Assert.Equal({"4:NIMI"}, ABKFuncs.ProcessFeatureClass(ws, c(1)).Select(Function(e) e.ID & ":" & e.FieldName))
     End Sub

@@ -899,7 +899,7 @@ done:
             ' Check remaining general fields, if some were specified as general checks, but not in the XML 
             For Each GFieldKV As KeyValuePair(Of String, Field) In gen_fields
                 ' Collect non-specified field definitions.
-                If Not CollectedAttributes.ContainsKey(GFieldKV.Key) Then
+                If Not CollectedAttributes.Keys.Any(Function(k) k.ToLower = GFieldKV.Key.ToLower) Then
                     ' The general field is shared by all classes, so its index is found anew, and
                     ' a test that an earlier class could not use runs again, as AddTest sets it.
                     GFieldKV.Value.FieldIndex = -1
