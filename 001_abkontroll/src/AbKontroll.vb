@@ -25,7 +25,6 @@ Module AbKontroll
         ''' Options start with "-" or "/" and are case-insensitive. Option values are lowercased.
         ''' </summary>
         Public Sub Parse(ByVal CmdLine As String())
-            Dim Param As String
             Dim PrevParam As String
 
             Try
@@ -145,14 +144,12 @@ Module AbKontroll
         Dim WSName As String = Nothing
         Dim WS As IFeatureWorkspace = Nothing
         Dim LogWS As IFeatureWorkspace = Nothing
-        Dim LogDescWS As IFeatureWorkspace = Nothing
         Dim i As Integer
         Dim CmdLine As CmdLine
         Dim StartTime As Date = Now
 
         Try
             Dim fc As FeatureClass
-            Dim fcNr As Integer
             Dim ErrNr As Integer = 0
 
             ABKFuncs.Silent = False
@@ -224,7 +221,7 @@ Module AbKontroll
             ' than three characters ends up in Case Else.
             Dim WSType As String = Right(WSName.ToUpper(), 3)
 
-            Select Case UCase(WSType)
+            Select Case WSType
 
                 Case "MDB" ' MDB geoandmebaas
                     DataWS = OpenMDBWorkspace(WSName)
@@ -274,8 +271,6 @@ Module AbKontroll
                     End If
                 Next
             End If
-
-            fcNr = 0
 
             ' Loome nähtusklassid
             For i = 0 To ABKFuncs.Conf.FeatureClassCount - 1
@@ -342,11 +337,9 @@ Module AbKontroll
                         End If
 
                         If Not LogWS Is Nothing Then
-                            Dim LogFC = ABKOntroll_export.WriteErrorsToGDB(LogWS, ClassName, Errors)
+                            ABKOntroll_export.WriteErrorsToGDB(LogWS, ClassName, Errors)
                         End If
                     End If
-
-                    fcNr += 1
 
                 End If
 
@@ -371,7 +364,6 @@ Module AbKontroll
         Catch ex As System.Exception
 
             Dim st As New StackTrace(ex, True)
-            Dim sf As StackFrame = st.GetFrame(st.FrameCount - 1)
 
             ABKFuncs.Rep.Viga(String.Format("Viga! {1}{0}{2}", Environment.NewLine, ex.Message, st.ToString()), "E")
 
@@ -487,8 +479,6 @@ Module AbKontroll
         Try
 
             Workspace = Nothing
-
-            Const WorkspaceFactoryProgID As String = "esriDataSourcesGDB.AccessWorkspaceFactory"
 
             Dim Factory As IWorkspaceFactory = New AccessWorkspaceFactoryClass()
 
