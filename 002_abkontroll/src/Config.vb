@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 Public Class Config
     Public FileName As String
     Public IDFieldName As String
@@ -321,7 +319,6 @@ Public Class Config
         Next
     End Function
     Private Function SplitMacro(MacroString As String) As Collection
-        Dim sArrLine(2) As String
 
 
         Try
@@ -358,11 +355,11 @@ Public Class Config
                         Select Case ParseMode
                             Case MacroParseMode.MacroContents
                                 'Check next char, if line end or Blank then do the same still
-                                Dim Sssv As String = Mid(sTmp, 2, 1)
+                                Dim NextChar As String = Mid(sTmp, 2, 1)
                                 ' A ")" closes the macro only when it is the last character or is
                                 ' followed by a space. Any other ")" stays in the contents, so
                                 ' "(f(x)y)" keeps "f(x)y".
-                                If CharCount = 1 Or Sssv = " " Then
+                                If CharCount = 1 Or NextChar = " " Then
                                     ParseMode = MacroParseMode.MacroEnd
                                     ' Collection keys must be unique, and VB Collection compares
                                     ' them without case. A second macro with the same name throws,
@@ -442,12 +439,10 @@ Public Class Config
             Dim ParseMode As TestParseMode = TestParseMode.TestName
             sTmp = Tests
             Dim CountOuter As Integer = 0
-            Dim CountInner As Integer = 0
             ' CharCount counts the characters still unread, and each pass consumes the leftmost
             ' one.
             For CharCount = Len(sTmp) To 1 Step -1
                 sChar = Left(sTmp, 1)
-                CountInner = CountInner + 1
                 Select Case sChar
                     Case "("
                         Select Case ParseMode
@@ -652,14 +647,14 @@ Public Class Config
     ' returns number of pairs, "Entry name" & "=" & "Value"
     Private Function GetINISectionNames(ByRef inFile As String, ByRef outCount As Long) As String()
         Dim HolderString As String
-        Dim RetVal As Long, HolderLonger As Long = 16
+        Dim RetVal As Long, HolderLength As Long = 16
         Do
-            HolderLonger = HolderLonger * 2
-            HolderString = Space(CInt(HolderLonger))
+            HolderLength = HolderLength * 2
+            HolderString = Space(CInt(HolderLength))
             ' A return value of size - 2 means the buffer was too small. The buffer then doubles,
             ' starting at 32 characters.
-            RetVal = GetPrivateProfileSectionNames(HolderString, CInt(HolderLonger), inFile)
-        Loop While RetVal = HolderLonger - 2
+            RetVal = GetPrivateProfileSectionNames(HolderString, CInt(HolderLength), inFile)
+        Loop While RetVal = HolderLength - 2
         If RetVal Then
             ' The API returns NUL-separated names ending in a double NUL, and RetVal excludes the
             ' last NUL. For example, "a\0b\0\0" gives RetVal 4, Left(3) = "a\0b", and the result
@@ -673,12 +668,12 @@ Public Class Config
     End Function
     Private Function GetINISectionParameters(ByRef inFile As String, ByRef SectionName As String, ByRef outCount As Long) As String()
         Dim HolderString As String
-        Dim RetVal As Long, HolderLonger As Long = 16
+        Dim RetVal As Long, HolderLength As Long = 16
         Do
-            HolderLonger = HolderLonger * 2
-            HolderString = Space(CInt(HolderLonger))
-            RetVal = GetPrivateProfileSection(SectionName, HolderString, CInt(HolderLonger), inFile)
-        Loop While RetVal = HolderLonger - 2
+            HolderLength = HolderLength * 2
+            HolderString = Space(CInt(HolderLength))
+            RetVal = GetPrivateProfileSection(SectionName, HolderString, CInt(HolderLength), inFile)
+        Loop While RetVal = HolderLength - 2
         If RetVal Then
             ' Entries come back as raw "key=value" lines, split the same way as the section names.
             GetINISectionParameters = Split(Left(HolderString, CInt(RetVal) - 1), vbNullChar)

@@ -15,11 +15,11 @@ Public Class TestError
     Public ObjectRef As IFeature
     Public ErrorLocations As List(Of IPoint)
 
-    Public Sub New(IDStr As String, FCName As String, FldName As String, FLdValStr As String, FldV As Object, FldType As esriFieldType, ChangerStr As String, TestStr As String, ErrObj As IFeature, ErrorLoc As List(Of IPoint))
+    Public Sub New(IDStr As String, FCName As String, FldName As String, FldValStr As String, FldV As Object, FldType As esriFieldType, ChangerStr As String, TestStr As String, ErrObj As IFeature, ErrorLoc As List(Of IPoint))
         ID = IDStr
         ObjClassName = FCName
         FieldName = FldName
-        FieldValue = FLdValStr
+        FieldValue = FldValStr
         Me.FieldV = FldV
         Me.FieldType = FldType
         Me.Test = TestStr
