@@ -1,4 +1,3 @@
-Imports System.CodeDom.Compiler
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 Imports ESRI.ArcGIS.Geodatabase
@@ -331,14 +330,14 @@ Module TestSupport
         Dim NewString As String = ""
         Dim l As Integer
         Dim t As String
-        Dim QuoteString As QuoteParseMode
+        Dim QuoteMode As QuoteParseMode
         Dim QuoteCharCount As Integer
         Dim OldLen As Integer
 
         Try
             OldLen = InString.Length
             t = InString
-            QuoteString = QuoteParseMode.QuoteNormal
+            QuoteMode = QuoteParseMode.QuoteNormal
 
             l = t.Length
             Do While l > 0
@@ -348,27 +347,27 @@ Module TestSupport
                 If CharString = "'" Then
                     ' kas tuleb lugeda ' või on ' märgi otsas
                     If l > 1 And l < OldLen Then
-                        If QuoteString = QuoteParseMode.QuoteChar Then
+                        If QuoteMode = QuoteParseMode.QuoteChar Then
                             ' teine juhtum
                             NewString = NewString + CharString
                             QuoteCharCount += 1
                         Else
                             ' esimene juht
-                            QuoteString = QuoteParseMode.QuoteChar
+                            QuoteMode = QuoteParseMode.QuoteChar
                             QuoteCharCount = 1
                         End If
 
                     End If
 
                 Else
-                    If QuoteString = QuoteParseMode.QuoteChar Then
+                    If QuoteMode = QuoteParseMode.QuoteChar Then
                         ' An odd number of quotes in a run is logged, and QuoteChar mode is kept.
                         ' The run count then continues to grow into the next quotes.
                         If (QuoteCharCount Mod 2) = 1 Then
                             ' veaolukord
                             Rep.Viga("Parameeter " & InString & " sisaldab üleliigseid ' sümboleid", "E")
                         Else
-                            QuoteString = QuoteParseMode.QuoteNormal
+                            QuoteMode = QuoteParseMode.QuoteNormal
                         End If
                     End If
                     NewString = NewString + CharString
@@ -590,7 +589,7 @@ Module TestSupport
         Dim value As Double
         Try
             Dim evaluator = New ExpressionEvaluator.ExpressionNode(command.Trim)
-            value = System.Convert.ToDouble(evaluator.Evaluate())
+            value = evaluator.Evaluate()
         Catch ex As Exception
             ' Any parse or evaluation failure is replaced by this exception, and the original
             ' message is not kept.
@@ -852,10 +851,10 @@ Module TestSupport
         Dim i As Integer
         Dim SingleParam As String
         Dim gMathExp As String
-        Dim cursor As String
+        Dim MathExpression As String
         Dim GeomFldName As String
         gMathExp = ""
-        cursor = ""
+        MathExpression = ""
         If TypeOf R.Table Is ESRI.ArcGIS.Geodatabase.IFeatureClass Then
             GeomFldName = FindGeomFieldName(CType(R.Table, ESRI.ArcGIS.Geodatabase.IFeatureClass))
         Else
@@ -877,7 +876,7 @@ Module TestSupport
                         End If
                     End If
                     If IsNumeric(R.Value(R.Table.Fields.FindField(gMathExp))) Then
-                        cursor = cursor + CStr(R.Value(R.Table.Fields.FindField(gMathExp)))
+                        MathExpression = MathExpression + CStr(R.Value(R.Table.Fields.FindField(gMathExp)))
                         gMathExp = ""
                         Continue For
                     Else
@@ -895,7 +894,7 @@ Module TestSupport
                 ' esmalt kontrollime, kas oli just number
                 If Double.TryParse(gMathExp, NumberStyles.Any, CultureInfo.InvariantCulture, result) Then
                     ' kõigepealt parandame stringi
-                    cursor = cursor + gMathExp + ExpStr(i)
+                    MathExpression = MathExpression + gMathExp + ExpStr(i)
                     gMathExp = ""
                     Continue For
                 Else
@@ -910,7 +909,7 @@ Module TestSupport
                     SingleParam = CStr(R.Value(R.Table.Fields.FindField(gMathExp)))
 
                     If Double.TryParse(SingleParam, NumberStyles.Any, CultureInfo.CurrentCulture, result) Then
-                        cursor = cursor & result.ToString(CultureInfo.InvariantCulture) & ExpStr(i)
+                        MathExpression = MathExpression & result.ToString(CultureInfo.InvariantCulture) & ExpStr(i)
                         gMathExp = ""
                         Continue For
                     Else
@@ -926,7 +925,7 @@ Module TestSupport
         ' esmalt kontrollime, kas oli just number
         If Double.TryParse(gMathExp, NumberStyles.Any, CultureInfo.InvariantCulture, result1) Then
             ' kõigepealt parandame stringi
-            cursor = cursor + gMathExp
+            MathExpression = MathExpression + gMathExp
         Else
             If gMathExp.ToLower = "geomeetria" Then
                 If GeomFldName Is Nothing Then
@@ -938,12 +937,12 @@ Module TestSupport
             SingleParam = CStr(R.Value(R.Table.Fields.FindField(gMathExp)))
 
             If Double.TryParse(SingleParam, NumberStyles.Any, CultureInfo.CurrentCulture, result1) Then
-                cursor = cursor & result1.ToString(CultureInfo.InvariantCulture)
+                MathExpression = MathExpression & result1.ToString(CultureInfo.InvariantCulture)
             Else
                 Return Double.NaN
             End If
         End If
-        Dim ExpEvaluator = New ExpressionEvaluator.ExpressionNode(cursor.Trim)
+        Dim ExpEvaluator = New ExpressionEvaluator.ExpressionNode(MathExpression.Trim)
 
         Return ExpEvaluator.Evaluate()
     End Function
