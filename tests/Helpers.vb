@@ -16,7 +16,7 @@ Public MustInherit Class TestBase
         ABKFuncs.Silent = True
         ABKFuncs.gen_fields = New Dictionary(Of String, Field)
         ABKFuncs.intable = New Dictionary(Of String, List(Of Integer))
-        ABKFuncs.uniquepairs = New Dictionary(Of String, Dictionary(Of Object, Object))
+        ABKFuncs.identicalpairs = New Dictionary(Of String, Dictionary(Of Object, Object))
         ABKFuncs.pSelSet = New Dictionary(Of String, ISelectionSet)
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Carto
@@ -38,8 +36,8 @@ Public Module ABKFuncs
     Public dict_dep_param_list As New Dictionary(Of String, Dictionary(Of Integer, Dictionary(Of Integer, Object())))
     ''' <summary> Kirjed tabelis, mis tagastab true, kui juba oleme sellise kontrolli teinud </summary>
     Public intable As New Dictionary(Of String, List(Of Integer))
-    ''' <summary> Kollektsioonid ilma korduseta (unique-test) </summary>
-    Public uniquepairs As New Dictionary(Of String, Dictionary(Of Object, Object))
+    ''' <summary> Paarikontrolli (IDENTNE_PAAR) väärtused: iga väärtuse juurde esimesena nähtud paarisvälja väärtus. </summary>
+    Public identicalpairs As New Dictionary(Of String, Dictionary(Of Object, Object))
     ''' <summary> Salvestab valikud, mida kasutatakse liiga lähedal olevate objektide kontrollis. </summary>
     Public pSelSet As New Dictionary(Of String, ISelectionSet)
     ''' <summary> Parameters that named "geomeetria", so that each class sets its own geometry field in them. </summary>
@@ -77,7 +75,7 @@ Public Module ABKFuncs
 
         Dim FilterFields As String() = {}
         Dim datasetName As String
-        Dim pFC As IFeatureLayer = New FeatureLayer
+        Dim pFLayer As IFeatureLayer = New FeatureLayer
         Dim FilterFieldIndex As Integer
         Dim FilterFieldDataType As esriFieldType
 
@@ -102,7 +100,7 @@ Public Module ABKFuncs
 
                     pWorkspFact = CType(CreateObject("esriDataSourcesFile.ShapefileWorkspaceFactory"), IWorkspaceFactory)
                     FeatWS = TryCast(pWorkspFact.OpenFromFile(FilterSource, 0), IFeatureWorkspace)
-                    pFC.FeatureClass = FeatWS.OpenFeatureClass(datasetName)
+                    pFLayer.FeatureClass = FeatWS.OpenFeatureClass(datasetName)
                 Else
                     ' On geoandmebaas?
 
@@ -121,7 +119,7 @@ Public Module ABKFuncs
                             Rep.Viga(String.Format("Viga ruumifiltri kirjelduses: ei leia nähtusklassi '{0}'!", Conf.SpatialFilter), "E")
                             Return Nothing
                         End If
-                        pFC.FeatureClass = WS.OpenFeatureClass(datasetName)
+                        pFLayer.FeatureClass = WS.OpenFeatureClass(datasetName)
                     End If
                 End If
             Catch Exc As Exception
@@ -143,17 +141,17 @@ Public Module ABKFuncs
                 ' TYYP equals 3. Without a ':' the missing second part throws, and the outer
                 ' handler returns Nothing.
                 FilterFields = Conf.AttrFilter.Split(":"c)
-                FilterFieldIndex = pFC.FeatureClass.FindField(FilterFields(0))
+                FilterFieldIndex = pFLayer.FeatureClass.FindField(FilterFields(0))
                 If FilterFieldIndex < 0 Then
                     Rep.Viga(String.Format("Viga ruumifiltri tärkfiltri kirjelduses: ei leia atribuuti '{0}' nähtusklassil '{1}'!", FilterFields(0), Conf.SpatialFilter), "E")
                     Return Nothing
                 End If
-                FilterFieldDataType = pFC.FeatureClass.Fields.Field(FilterFieldIndex).Type
+                FilterFieldDataType = pFLayer.FeatureClass.Fields.Field(FilterFieldIndex).Type
             End If
 
             ' Recycling is off because every shape is kept in the bag. A recycled feature would
             ' reuse one geometry object for all rows.
-            pCursor = pFC.Search(Nothing, False)
+            pCursor = pFLayer.Search(Nothing, False)
             pFeature = pCursor.NextFeature
 
             pGeomColl = New GeometryBagClass()
@@ -496,9 +494,9 @@ Public Module ABKFuncs
                 pRow = pCursor.NextRow
             Loop
 
-            ' uniquepairs is cleared only after a full pass, which makes uniqueness per class. An
+            ' identicalpairs is cleared only after a full pass, which makes the pairs per class. An
             ' exception leaves it as it was.
-            uniquepairs = New Dictionary(Of String, Dictionary(Of Object, Object))
+            identicalpairs = New Dictionary(Of String, Dictionary(Of Object, Object))
             Return ErrorList
 
         Catch ex As ABException
@@ -932,10 +930,10 @@ done:
 
             For Each FDKV As KeyValuePair(Of String, Field) In CollectedAttributes
                 Dim FD As Field = FDKV.Value
-                ' &H270F is 9999, the geometry marker that TestField checks.
+                ' 9999 is the geometry marker that TestField checks.
                 If UCase(FD.FieldName) = "GEOMEETRIA" Then
                     ' Geomeetria-kontroll
-                    FD.FieldIndex = &H270F ' 9999
+                    FD.FieldIndex = 9999
                 ElseIf UCase(FD.FieldName) = UCase(FieldName) Then
                     FD.FieldIndex = FldIdx
                     FD.FieldType = TP.c.Fields.Field(FldIdx).Type

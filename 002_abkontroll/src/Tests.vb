@@ -142,7 +142,7 @@ Public Module Tests
                         If j < m Then pts(j) = p.X & ";" & p.Y
                     Next j
                     ' Return an error if a part has duplicate vertexes (the last vertex is not counted).
-                    If Not (pts.Distinct().Count() = m) And Not (pts.Distinct().Count() = m) Then Return 1
+                    If pts.Distinct().Count() <> m Then Return 1
                     newCol.AddPointCollection(ptColl)
                 Next i
 				' Test the Open Geospatial Consortium simple feature test before testing internal self intersection.
@@ -481,7 +481,7 @@ Public Module Tests
     End Function
 
     'Node-Line coincidence type 1 test, tests one line.
-    Public Function GeomNodeLineCoincidence(F As IFeature, Params As ArrayList, FieldIndex As Integer, ByRef ErrorLocations As List(Of IPoint), Optional fcind As String = "") As Integer
+    Public Function GeomNodeLineCoincidence(F As IFeature, Params As ArrayList, FieldIndex As Integer, ByRef ErrorLocations As List(Of IPoint), Optional SelectionKey As String = "") As Integer
         Try
             If F.Shape Is Nothing Then   'If table doesn't have shape field, return validation ok.
                 Return 0
@@ -494,12 +494,12 @@ Public Module Tests
             Else
                 Dim parbuf As ITopologicalOperator
                 Dim bufGeom As IGeometry
-                Dim featurClas As IFeatureClass
+                Dim pFtrCls As IFeatureClass
                 Dim p As IPoint
                 Dim geomColl As IPointCollection
                 Dim errorFound As Boolean = False
 
-                featurClas = F.Class
+                pFtrCls = F.Class
 
                 ' Need to buffer the points to test for proximity.
                 ' If the feature is a Point, then test its buffer against the other features.
@@ -509,8 +509,8 @@ Public Module Tests
 
                     ' Without a selection set, the point's buffer is tested with the Contains
                     ' relation. With one, any intersection counts.
-                    If fcind = "" Then
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelContains, featurClas, F, Nothing) = 1 Then
+                    If SelectionKey = "" Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelContains, pFtrCls, F, Nothing) = 1 Then
                             ' Create a new Point as the error location.
                             p = F.ShapeCopy
                             p.SpatialReference = F.Shape.SpatialReference
@@ -521,7 +521,7 @@ Public Module Tests
                             Return 1
                         End If
                     Else
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, ABKFuncs.pSelSet(SelectionKey)) = 1 Then
                             ' Create a new Point as the error location.
                             p = F.ShapeCopy
                             p.SpatialReference = F.Shape.SpatialReference
@@ -546,13 +546,13 @@ Public Module Tests
                     ' node is tested.
                     bufGeom = parbuf.Buffer(0.01)
 
-                    If fcind = "" Then
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, Nothing) = 1 Then
-                            GoTo Vait
+                    If SelectionKey = "" Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, Nothing) = 1 Then
+                            GoTo EndNode
                         End If
                     Else
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
-                            GoTo Vait
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, ABKFuncs.pSelSet(SelectionKey)) = 1 Then
+                            GoTo EndNode
                         End If
                     End If
 
@@ -562,20 +562,20 @@ Public Module Tests
                     ' buffer is a near miss and counts as an error.
                     bufGeom = parbuf.Buffer(Params(0)(0))
 
-                    If fcind = "" Then
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, Nothing) = 1 Then
+                    If SelectionKey = "" Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, Nothing) = 1 Then
                             ' Set the Spatial Reference so the point is drawn at the ArcMap map.
                             p.SpatialReference = F.Shape.SpatialReference
 
                             ' Add the Point to the ErrorLocations List for highlighting in the TOC.
                             ErrorLocations.Add(p)
                             errorFound = True
-                            If ABKFuncs.Conf.FindAllSpatialErrors Then GoTo Vait
+                            If ABKFuncs.Conf.FindAllSpatialErrors Then GoTo EndNode
                             Return 1
 
                         End If
                     Else
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, ABKFuncs.pSelSet(SelectionKey)) = 1 Then
                             ' Set the Spatial Reference so the point is drawn at the ArcMap map.
                             p.SpatialReference = F.Shape.SpatialReference
 
@@ -587,7 +587,7 @@ Public Module Tests
                             End If
                         End If
                     End If
-Vait:
+EndNode:
                     ' Find the end node of the line.
 
                     p = geomColl.Point(geomColl.PointCount - 1)
@@ -597,15 +597,15 @@ Vait:
 
                     ' If the end node touches another feature, quit testing.
 
-                    If fcind = "" Then
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, Nothing) = 1 Then
+                    If SelectionKey = "" Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, Nothing) = 1 Then
                             ' End node touches another feature, so only a start node error counts. Quit test.
-                            GoTo Vait2
+                            GoTo Done
 
                         End If
                     Else
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
-                            GoTo Vait2
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, ABKFuncs.pSelSet(SelectionKey)) = 1 Then
+                            GoTo Done
 
                         End If
                     End If
@@ -613,20 +613,20 @@ Vait:
                     parbuf = p
                     bufGeom = parbuf.Buffer(Params(0)(0))
 
-                    If fcind = "" Then
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, Nothing) = 1 Then
+                    If SelectionKey = "" Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, Nothing) = 1 Then
                             ' Set the Spatial Reference so the node is drawn at the ArcMap map.
                             p.SpatialReference = F.Shape.SpatialReference
 
                             ' Add the Point to the ErrorLocations List for highlighting in the TOC.
                             ErrorLocations.Add(p)
                             errorFound = True
-                            If Not ABKFuncs.Conf.FindAllSpatialErrors Then GoTo Vait2
+                            If Not ABKFuncs.Conf.FindAllSpatialErrors Then GoTo Done
                             Return 1
 
                         End If
                     Else
-                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, featurClas, F, ABKFuncs.pSelSet(fcind)) = 1 Then
+                        If PointToGeomRelation(bufGeom, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F, ABKFuncs.pSelSet(SelectionKey)) = 1 Then
                             ' Set the Spatial Reference so the node is drawn at the ArcMap map.
                             p.SpatialReference = F.Shape.SpatialReference
 
@@ -639,7 +639,7 @@ Vait:
                         End If
                     End If
                 End If
-Vait2:
+Done:
                 ' Reached when no branch returned. errorFound is set only where a location was
                 ' added.
                 If errorFound Then
@@ -666,19 +666,17 @@ Vait2:
             ElseIf FieldIndex = -1 Or Not Params.Count = 0 Then
                 Return -1
             Else
-                Dim feacla As IFeatureClass
+                Dim pFtrCls As IFeatureClass
 
-                feacla = F.Class
+                pFtrCls = F.Class
 
             ' Test the end nodes of a line.
             If F.Shape.GeometryType = esriGeometryType.esriGeometryPolyline Then
                     Dim geomColl As IPointCollection
                     Dim pt As IPoint
-                    Dim testpoint As ITopologicalOperator
                     geomColl = F.Shape
                     pt = geomColl.Point(0)
-                    testpoint = pt
-                    If PointZNotEqual(pt, esriSpatialRelEnum.esriSpatialRelIntersects, feacla, F) = 1 Then
+                    If PointZNotEqual(pt, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F) = 1 Then
                         ' Set the Spatial Reference so the point is drawn at the ArcMap map.
                         pt.SpatialReference = F.Shape.SpatialReference
 
@@ -690,8 +688,7 @@ Vait2:
 
                     ' Test the last vertex of the line.
                     pt = geomColl.Point(geomColl.PointCount - 1)
-                    testpoint = pt
-                    If PointZNotEqual(pt, esriSpatialRelEnum.esriSpatialRelIntersects, feacla, F) = 1 Then
+                    If PointZNotEqual(pt, esriSpatialRelEnum.esriSpatialRelIntersects, pFtrCls, F) = 1 Then
                     ' Set the Spatial Reference so the point is drawn at the ArcMap map.
                         pt.SpatialReference = F.Shape.SpatialReference
 
@@ -718,10 +715,9 @@ Vait2:
         Dim dom As IDomain = Nothing
 
         Dim tbl As ITable
-        Dim Error_arr As String
-        Dim i,j As Integer
-        Dim intsub, fuy As String, enumsubtypes As IEnumSubtype
-        Dim sb, typ As Integer
+        Dim i As Integer
+        Dim FieldName, SubtypeName As String, enumsubtypes As IEnumSubtype
+        Dim SubtypeCode, Code As Integer
 
         Try
             If FieldIndex = -1 Then Return -1
@@ -730,25 +726,25 @@ Vait2:
                 ' With subtypes, the domain is looked up for the row's subtype first. The field's
                 ' own domain is used only when the subtype has none.
                 If CType(tbl, ISubtypes).HasSubtype = True Then
-                    intsub = F.Fields(FieldIndex).Name
-                    sb = F.Value(CType(tbl, ISubtypes).SubtypeFieldIndex)
+                    FieldName = F.Fields(FieldIndex).Name
+                    SubtypeCode = F.Value(CType(tbl, ISubtypes).SubtypeFieldIndex)
                     ' When the checked field is the subtype field itself, the value must equal one
                     ' of the table's subtype codes, and no domain is consulted.
                     If CType(tbl, ISubtypes).SubtypeFieldIndex = FieldIndex Then
                         enumsubtypes = CType(tbl, ISubtypes).Subtypes
-                        fuy = enumsubtypes.Next(typ)
-                        While fuy IsNot Nothing
-                            If typ = F.Value(FieldIndex) Then
+                        SubtypeName = enumsubtypes.Next(Code)
+                        While SubtypeName IsNot Nothing
+                            If Code = F.Value(FieldIndex) Then
                                 ' Values ok.
                                 Return 0
                             End If
-                            fuy = enumsubtypes.Next(typ)
+                            SubtypeName = enumsubtypes.Next(Code)
                         End While
                         Return 1 'Subtype value not found in the list of valid subtypes.
                     End If
 
-                    If Not CType(tbl, ISubtypes).Domain(sb, intsub) Is Nothing Then
-                        dom = CType(tbl, ISubtypes).Domain(sb, intsub)
+                    If Not CType(tbl, ISubtypes).Domain(SubtypeCode, FieldName) Is Nothing Then
+                        dom = CType(tbl, ISubtypes).Domain(SubtypeCode, FieldName)
                     End If
                 End If
                 If (dom Is Nothing) Then
@@ -994,17 +990,14 @@ Vait2:
             ' Null values of the checked field pass and aren't stored.
             If IsDBNull(val1) Then Return 0
 
-            ' How does this work? (Obscure because of a wrong name for uniquepairs. 
-            ' It is actually forward pairs, because dictionary uniquepairs(key) is getting unique value as a key
-            ' and not unique value as a value in validdependcalc.uniquepairs(key)(value) And also in validvaluesnotequal.uniquepairs)
             Dim v1 As Object
             ' The first row seen with a value of this field stores its pair value. Each later row
             ' with the same value must carry the same pair value, and a null matches only a null.
-            ' Rows (X, 5), (X, 5), (X, 6) give 0, 0, 1. The state lives in ABKFuncs.uniquepairs
+            ' Rows (X, 5), (X, 5), (X, 6) give 0, 0, 1. The state lives in ABKFuncs.identicalpairs
             ' under a key built from Vali and the pair field index.
-            If ABKFuncs.uniquepairs.ContainsKey(Vali & pairfield_index) Then
-                If ABKFuncs.uniquepairs(Vali & pairfield_index).ContainsKey(val1) Then
-                    v1=ABKFuncs.uniquepairs(Vali & pairfield_index)(val1)
+            If ABKFuncs.identicalpairs.ContainsKey(Vali & pairfield_index) Then
+                If ABKFuncs.identicalpairs(Vali & pairfield_index).ContainsKey(val1) Then
+                    v1=ABKFuncs.identicalpairs(Vali & pairfield_index)(val1)
                     If (IsDBNull(val2) And Not IsDBNull(v1)) Or (IsDBNull(v1) And Not IsDBNull(val2))
                         Return 1
                     ElseIf IsDBNull(v1) and IsDBNull(val2) Then
@@ -1015,13 +1008,13 @@ Vait2:
                         Return 0
                     End If
                 Else
-                    ABKFuncs.uniquepairs(Vali & pairfield_index).Add(val1, val2)
+                    ABKFuncs.identicalpairs(Vali & pairfield_index).Add(val1, val2)
                     Return 0
                 End If
             Else  'If a paircontrol hasn't been done in this profile
                 Dim dict = New Dictionary(Of Object, Object)
                 dict.Add(val1, val2)
-                ABKFuncs.uniquepairs.Add(Vali & pairfield_index, dict)     ' Add key and value to a dictionary
+                ABKFuncs.identicalpairs.Add(Vali & pairfield_index, dict)     ' Add key and value to a dictionary
                 Return 0
             End If
         Catch abex As ABException
@@ -1051,7 +1044,6 @@ Vait2:
         Dim tmp, ChkFieldName As String
         Dim ChkFieldIndex() As Integer
         Dim LoopCount, i, j As integer
-        Dim params_string() As String
         Dim params_pair(), arr_Params() As String
         Dim Uni As Integer
         Dim params_param()
@@ -1136,15 +1128,13 @@ Vait2:
                     ABKFuncs.dict_dep_param_list.Add("SOLTUV_VAARTUS_POLE", arr2)
                 End If
             Else
-                arr3 = ABKFuncs.dict_dep_field_index("SOLTUV_VAARTUS_POLE")(FieldIndex)
-                arr4 = ABKFuncs.dict_dep_param_list("SOLTUV_VAARTUS_POLE")(FieldIndex)
                 ChkFieldIndex = ABKFuncs.dict_dep_field_index("SOLTUV_VAARTUS_POLE")(FieldIndex)(jrk)
                 params_param = ABKFuncs.dict_dep_param_list("SOLTUV_VAARTUS_POLE")(FieldIndex)(jrk)
             End If
 
             ' Compare loop
             For i = 0 To Uni
-                Dim C1Loop, C2Loop, Result As Integer
+                Dim ConditionsMet, Result As Integer
                 Dim arr_par As String()
                 tmp = arr_Params(i)
                 ' Only the exact upper-case token NULL is recognised here.
@@ -1184,18 +1174,18 @@ Vait2:
                 ' values aren't examined.
                 If Compare_Value = 0 Then
 
-                    C1Loop = 0
+                    ConditionsMet = 0
                     For j = 0 To LoopCount - 1
 
                         arr_par = params_param(j)
                         Result = CompareValues(F, ChkFieldIndex(j), arr_par)
                         If Result = 0 Then
-                            C1Loop += 1
+                            ConditionsMet += 1
                         End If
                     Next
                     ' The rule is broken only when the trigger matched and every condition
                     ' returned 0. If any condition differs, the row passes.
-                    If C1Loop = LoopCount Then     ' All loop's have been validated with valid 
+                    If ConditionsMet = LoopCount Then     ' All loop's have been validated with valid 
                         Return 1
                     End If
 
@@ -1288,12 +1278,11 @@ Vait2:
         Dim tmp, ChkFieldName As String
         Dim ChkFieldIndex() As Integer
         Dim LoopCount, i, j As Integer
-        Dim params_string() As String
         Dim params_pair(), arr_Params() As String
         Dim Uni As Integer
         Dim params_param()
         Dim Compare_Value As Integer
-        Dim GoToJ_A As Boolean = False
+        Dim TriggerMatched As Boolean = False
         Dim arr As Dictionary(Of Integer, Boolean) = New Dictionary(Of Integer, Boolean)
         Dim arr1 As Dictionary(Of Integer, Dictionary(Of Integer, Integer())) = New Dictionary(Of Integer, Dictionary(Of Integer, Integer()))
         Dim arr2 As Dictionary(Of Integer, Dictionary(Of Integer, Object())) = New Dictionary(Of Integer, Dictionary(Of Integer, Object()))
@@ -1366,15 +1355,13 @@ Vait2:
                     ABKFuncs.dict_dep_param_list.Add("SOLTUV_VAARTUS_ON", arr2)
                 End If
             Else
-                arr3 = ABKFuncs.dict_dep_field_index("SOLTUV_VAARTUS_ON")(FieldIndex)
-                arr4 = ABKFuncs.dict_dep_param_list("SOLTUV_VAARTUS_ON")(FieldIndex)
                 ChkFieldIndex = ABKFuncs.dict_dep_field_index("SOLTUV_VAARTUS_ON")(FieldIndex)(jrk)
                 params_param = ABKFuncs.dict_dep_param_list("SOLTUV_VAARTUS_ON")(FieldIndex)(jrk)
             End If
 
-            GoToJ_A = False
+            TriggerMatched = False
             For i = 0 To Uni
-                Dim C1Loop, C2Loop, result As Integer
+                Dim Result As Integer
                 Dim arr_par As String()
                 tmp = arr_Params(i)
                 ' Here NULL is recognised in any letter case.
@@ -1409,7 +1396,7 @@ Vait2:
                     End If
                 End If
                 If Compare_Value = 0 Then
-                    GoToJ_A = True
+                    TriggerMatched = True
                     For j = 0 To LoopCount - 1
                         arr_par = params_param(j)
                         ' The first condition that doesn't return 0 decides, so a -1 from
@@ -1422,7 +1409,7 @@ Vait2:
                     Return 0
                 End If
             Next i
-            If GoToJ_A Then
+            If TriggerMatched Then
                 Return 1
             Else
                 Return 0
