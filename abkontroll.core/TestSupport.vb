@@ -780,7 +780,7 @@ Module TestSupport
             Else
                 sname = table
             End If
-            ws = CType(CType(R.Table, ESRI.ArcGIS.Geodatabase.IObjectClass), ESRI.ArcGIS.Geodatabase.IDataset).Workspace
+            ws = CType(R.Table, ESRI.ArcGIS.Geodatabase.IDataset).Workspace
             Dim wext As ESRI.ArcGIS.Geodatabase.IWorkspace2 = ws
 
             ' A missing table is only logged. OpenTable below then throws, and that error is

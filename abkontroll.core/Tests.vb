@@ -205,8 +205,6 @@ Public Module Tests
 				Par_Angles = Params(0)
                 Dim Uni As Integer = UBound(Par_Angles,1)
 
-                Dim ValidAngles(Uni)  As Boolean
-
                 Dim geomColl As IGeometryCollection
                 Dim segmentColl As ISegmentCollection
                 Dim curve As ICurve
@@ -1207,7 +1205,6 @@ Done:
         Dim StrParTmp As String
         Dim ParDiff As Double = 0
         Dim DiffSign As String = ""
-        Dim MathOperators() As Char = {"*", "/", "\", "+", "-", "^", "%"}
 
         Try
             If Fld.FieldIndex = -1 Or Not Params.Count = 1 Then Return -1
